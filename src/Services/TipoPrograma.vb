@@ -1,0 +1,10 @@
+Namespace Services
+  ''' <summary>
+  ''' Explicit values; changing them changes the numbers stored or compared elsewhere.
+  ''' </summary>
+  Public Enum TipoPrograma
+    SASE = 0
+    ALUNOS = 1
+  End Enum
+
+End Namespace
