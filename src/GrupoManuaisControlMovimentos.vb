@@ -1,5 +1,5 @@
 Imports Gizmox.WebGUI.Forms
-Imports MilaLia.Core.Extensions.Collections
+Imports InovarMais.Core.Extensions.Collections
 
 ''' <summary>
 ''' Usercontrol que tem uma grelha com os manuais da escolas que tenham um determinado titulo
@@ -117,7 +117,7 @@ Public Class GrupoManuaisControlMovimentos
             lvItem.ToolTipText = l.Titulo & vbNewLine & l.Disciplina & vbNewLine & Escola
 
 
-            MilaLia.Core.Web.Style.Styler.ForceApply(bEntradaSaida)
+            InovarMais.Core.Web.Style.Styler.ForceApply(bEntradaSaida)
 
 
 

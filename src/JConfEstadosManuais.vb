@@ -2,7 +2,7 @@ Imports System.Drawing
 Imports Gizmox.WebGUI.Forms
 Imports ManuaisEscolares.Models
 Imports ManuaisEscolares.Services
-Imports GalmelioMais.Core.Web
+Imports InovarMais.Core.Web
 
 Public Class JConfEstadosManuais
     Inherits FormBase

@@ -1,7 +1,7 @@
 Imports Gizmox.WebGUI.Forms
 
 Public Class JExportarManual
-    Inherits MilaLia.Core.Web.FormBase
+    Inherits InovarMais.Core.Web.FormBase
     ''' <summary>
     ''' Gravou stays False unless the form closes through btGravar, so callers check it before using
     ''' Opcao.

@@ -1,7 +1,7 @@
 Imports Gizmox.WebGUI.Forms
 
 Public Class ManualStockInfoControl
-    Inherits MilaLia.Core.Web.UserControlBase
+    Inherits InovarMais.Core.Web.UserControlBase
     Public Property Dto As List(Of Models.InfoManuaisStock)
     Public Property carregado As Boolean
 

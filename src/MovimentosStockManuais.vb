@@ -1,7 +1,7 @@
 Option Infer On
 Imports System.Drawing
-Imports MilaLia.Core.Web
-Imports MilaLia.Core.Extensions.Collections
+Imports InovarMais.Core.Web
+Imports InovarMais.Core.Extensions.Collections
 Imports Gizmox.WebGUI.Forms
 Imports ManuaisEscolares.Models
 Imports ManuaisEscolares.Services

@@ -1,8 +1,8 @@
 Imports Gizmox.WebGUI.Forms
 Imports System.Collections.Generic
 Imports Gizmox.WebGUI.Common
-Imports MilaLia.Core.Web.Extensions.UI
-Imports MilaLia.Core.Web.Style
+Imports InovarMais.Core.Web.Extensions.UI
+Imports InovarMais.Core.Web.Style
 
 ''' <summary>
 ''' Tracks edits on a page: watched input controls mark it as being in edit mode and restyle a save

@@ -114,7 +114,7 @@ Namespace Models
             For Each Manual In Manuais
                 ' Stock is looked up by ID_ManualEscolarAnoLetivo, with 0 passed for ids not in
                 ' the dictionary. A Nothing dictionary leaves stock as it was.
-                Manual.Stock = MilaLia.Core.Extensions.Collections.Dictionaries.Try(DcIdsTotaisStock, Manual.ID_ManualEscolarAnoLetivo, 0)
+                Manual.Stock = InovarMais.Core.Extensions.Collections.Dictionaries.Try(DcIdsTotaisStock, Manual.ID_ManualEscolarAnoLetivo, 0)
             Next
         End Sub
         ''' <summary>
@@ -191,7 +191,7 @@ Namespace Models
             Public Sub CalculaStock(ByVal DcIdsTotaisStock As Dictionary(Of Integer, Integer))
                 If DcIdsTotaisStock Is Nothing Then Return
                 For Each Manual In ListaManuais
-                    Manual.Stock = MilaLia.Core.Extensions.Collections.Dictionaries.Try(DcIdsTotaisStock, Manual.ID_ManualEscolarAnoLetivo, 0)
+                    Manual.Stock = InovarMais.Core.Extensions.Collections.Dictionaries.Try(DcIdsTotaisStock, Manual.ID_ManualEscolarAnoLetivo, 0)
                 Next
             End Sub
             Public Function TodosInativos() As Boolean

@@ -1,6 +1,6 @@
 Imports System.Web.HttpContext
 Imports ManuaisEscolares.Services
-Imports MilaLia.Core.Extensions.Collections
+Imports InovarMais.Core.Extensions.Collections
 
 Namespace Models
 ''' <summary>

@@ -5,6 +5,7 @@ Namespace Services
   Public Enum TipoPrograma
     SASE = 0
     ALUNOS = 1
+    SEOEcontabilidade = 2
   End Enum
 
 End Namespace
