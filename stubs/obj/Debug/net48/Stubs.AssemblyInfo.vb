@@ -15,7 +15,7 @@ Imports System.Reflection
 <Assembly: System.Reflection.AssemblyCompanyAttribute("Stubs"),  _
  Assembly: System.Reflection.AssemblyConfigurationAttribute("Debug"),  _
  Assembly: System.Reflection.AssemblyFileVersionAttribute("1.0.0.0"),  _
- Assembly: System.Reflection.AssemblyInformationalVersionAttribute("1.0.0+4c8cef96453008e8275340b7473c502815bee4c9"),  _
+ Assembly: System.Reflection.AssemblyInformationalVersionAttribute("1.0.0+9a8fef9d9a74503d3171cecce112515d04f278aa"),  _
  Assembly: System.Reflection.AssemblyProductAttribute("Stubs"),  _
  Assembly: System.Reflection.AssemblyTitleAttribute("Stubs"),  _
  Assembly: System.Reflection.AssemblyVersionAttribute("1.0.0.0")> 
