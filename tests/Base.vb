@@ -10,6 +10,11 @@ Imports Npgsql
 ''' src/Database/schema.sql, so each test starts from the reference rows alone.
 ''' </summary>
 Public MustInherit Class Base
+    ''' <summary>
+    ''' Held for the whole run, so that two test runs on one database take turns.
+    ''' </summary>
+    Private Shared ReadOnly Vez As NpgsqlConnection = Bd.Ligar("SELECT pg_advisory_lock(4242)")
+
     Protected Sub New()
         Thread.CurrentThread.CurrentCulture = New CultureInfo("pt-PT")
         Thread.CurrentThread.CurrentUICulture = Thread.CurrentThread.CurrentCulture
@@ -46,6 +51,15 @@ Public Module Bd
     ''' <summary>
     ''' Runs sql with @p0, @p1... bound to valores; returns the first column of the first row.
     ''' </summary>
+    Public Function Ligar(ByVal sql As String) As NpgsqlConnection
+        Dim con As New NpgsqlConnection(Ligacao)
+        con.Open()
+        Using cmd As New NpgsqlCommand(sql, con)
+            cmd.ExecuteNonQuery()
+        End Using
+        Return con
+    End Function
+
     Public Function Exec(ByVal sql As String, ParamArray valores() As Object) As Object
         Using con As New NpgsqlConnection(Ligacao)
             con.Open()
