@@ -15,7 +15,7 @@ pg_ctlcluster "$versao" main status >/dev/null 2>&1 || pg_ctlcluster "$versao" m
 sql() { runuser -u postgres -- psql -q -tA -c "$1"; }
 [ "$(sql "SELECT 1 FROM pg_roles WHERE rolname='manuais'")" = 1 ] || sql "CREATE ROLE manuais LOGIN PASSWORD 'manuais'"
 [ "$(sql "SELECT 1 FROM pg_database WHERE datname='manuais'")" = 1 ] || sql "CREATE DATABASE manuais OWNER manuais"
-carrega() { PGPASSWORD=manuais psql -q -h 127.0.0.1 -U manuais -d manuais -v ON_ERROR_STOP=1 -f "$1" >/dev/null; }
+carrega() { PGPASSWORD=manuais PGOPTIONS=--client-min-messages=warning psql -q -h 127.0.0.1 -U manuais -d manuais -v ON_ERROR_STOP=1 -f "$1" >/dev/null; }
 carrega src/Database/schema.sql
 
 case "${1:-test}" in
