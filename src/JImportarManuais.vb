@@ -41,7 +41,7 @@ Public Class JImportarManuais : Inherits InovarMais.Core.Web.FormBase
         dirtyWarning.SetWarningsToEnableTo(False)
         dirtyWarning.SetOriginalWarningControlTemplate()
 
-        AnoLetivo = anoLetivo
+        Me.AnoLetivo = anoLetivo
         Me.AnoLetivoTexto = AnoLetivoTexto
         Me.Ip = Ip
         Me.Username = Username

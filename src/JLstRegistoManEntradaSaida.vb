@@ -214,7 +214,7 @@ Public Class JLstRegistoManEntradaSaida
             Dim cmbTipo = TryCast(TryCast(lvI.SubItems(1), ListViewItem.ListViewSubControlItem).Control, ComboBox)
 
             If Not IsDate(lvI.SubItems(0).Text) Then
-                MyMsg.W("Data inválida")
+                erros &= "Data inválida" & vbNewLine
                 ' An invalid date stops the loop, so rows after it are not processed.
                 Exit For
             Else : ObjReg.Data = lvI.SubItems(0).Text

@@ -89,14 +89,17 @@ Partial Public Class ManuaisGeral
     ''' <summary>
     ''' Saves a new year-textbook record and returns "", or returns why not: the school already offers
     ''' that ISBN for that grade, teaching type and school year. A textbook with no catalogue key takes
-    ''' the catalogue entry of its ISBN, when there is one.
+    ''' the catalogue entry of its ISBN, when there is one. dto keeps its year-record key (0 for a new
+    ''' record), by which the screen logs an insertion.
     ''' </summary>
     Public Function VerificaGravaManual(ByVal dto As Manual, ByVal Utilizador As String) As String
         If DevIdManualEscolarAnoLetivo(dto) > 0 Then
             Return "Já existe um manual com o ISBN " & dto.ISBN & " nesta escola, para este ano escolar e ano letivo."
         End If
         If dto.IDManual = 0 Then dto.IDManual = DevIdManualPeloIsbn(dto.ISBN)
+        Dim idRegisto As Integer = dto.ID_ManualEscolarAnoLetivo
         SaveManual(dto, Utilizador)
+        dto.ID_ManualEscolarAnoLetivo = idRegisto
         Return ""
     End Function
 
