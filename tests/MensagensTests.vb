@@ -21,4 +21,30 @@ Public Class MensagensTests
         Assert.Equal(New Object() {7}, corridas)
         Assert.Null(Aberto(Of MyYesOrNoMessageBox)())
     End Sub
+
+    <Fact>
+    Public Sub W_EMostraMessageBox_MostramTextoETitulo()
+        MyMsg.W("Não introduziu um valor válido")
+        Dim caixa = Aberto(Of MyOwnMessageBox)()
+        Assert.Equal("Não introduziu um valor válido", caixa.LblMessageText.Text)
+        Assert.Equal("AVISO", caixa.Text)
+        caixa.BtFechar.PerformClick()
+        Assert.Null(Aberto(Of MyOwnMessageBox)())
+
+        Utils.MostraMessageBox("Sem escolas", "Importação")
+        Assert.Equal("IMPORTAÇÃO", Aberto(Of MyOwnMessageBox)().Text)
+    End Sub
+
+    <Fact>
+    Public Sub AvisoDeAlteracoes_PintaGravarAoEscreverERepoeAoClicar()
+        Dim ecra As New JEditarManual
+        ecra.PopulateForm(Services.TipoPrograma.SASE, New Models.Manual, New Dictionary(Of Integer, String), New Dictionary(Of Integer, String), 2025, 2025, "", "", False)
+        ecra.ShowDialog()
+        Assert.Equal("BtGravar_Style", ecra.btGravar.CustomTemplate)
+        ecra.txtCodigo.PerformTyping("X")
+        Assert.Equal("BtGravar_Style AlertGravar", ecra.btGravar.CustomTemplate)
+        ' With no title the click saves nothing, but the warning is cleared.
+        ecra.btGravar.PerformClick()
+        Assert.Equal("BtGravar_Style", ecra.btGravar.CustomTemplate)
+    End Sub
 End Class
