@@ -87,11 +87,6 @@ Namespace Gizmox.WebGUI.Forms
         Public Sub SetToolTip(control As Control, caption As String)
             _tips(control) = caption
         End Sub
-
-        Public Function GetToolTip(control As Control) As String
-            Dim caption As String = Nothing
-            Return If(_tips.TryGetValue(control, caption), caption, "")
-        End Function
     End Class
 
     Public Class HtmlBox

@@ -4,7 +4,6 @@
 Imports System.Collections.ObjectModel
 Imports System.Drawing
 Imports System.Globalization
-Imports System.Text.RegularExpressions
 
 Namespace Gizmox.WebGUI.Forms
 
@@ -69,7 +68,7 @@ Namespace Gizmox.WebGUI.Forms
         Public Property Mask As String = ""
     End Class
 
-    ''' <summary>A rule for a text box: a regular expression the whole text must match.</summary>
+    ''' <summary>A rule for a text box: a regular expression the text must match, and the message when not.</summary>
     Public Class TextBoxValidation
         Public ReadOnly Property Expression As String
         Public ReadOnly Property InvalidMessage As String
@@ -78,10 +77,6 @@ Namespace Gizmox.WebGUI.Forms
             Me.Expression = expression
             Me.InvalidMessage = invalidMessage
         End Sub
-
-        Public Function IsValid(text As String) As Boolean
-            Return Regex.IsMatch(If(text, ""), "^(?:" & Expression & ")$")
-        End Function
     End Class
 
     Public MustInherit Class CheckControl

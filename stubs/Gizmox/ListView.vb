@@ -175,15 +175,6 @@ Namespace Gizmox.WebGUI.Forms
             End Get
         End Property
 
-        Public Property Text As String
-            Get
-                Return If(SubItems.Count = 0, "", SubItems(0).Text)
-            End Get
-            Set(value As String)
-                If SubItems.Count = 0 Then SubItems.Add(value) Else SubItems(0).Text = value
-            End Set
-        End Property
-
         Public ReadOnly Property Index As Integer
             Get
                 Return If(ListView Is Nothing, -1, ListView.Items.IndexOf(Me))
@@ -203,8 +194,6 @@ Namespace Gizmox.WebGUI.Forms
 
         Public Class ListViewSubItem
             Private _text As String = ""
-
-            Public Property Tag As Object
 
             Public Sub New(text As String)
                 _text = If(text, "")
