@@ -48,43 +48,39 @@ Public Module Bd
     Private ReadOnly Ligacao As String = If(Environment.GetEnvironmentVariable("MANUAIS_DB"),
         "Host=127.0.0.1;Port=5432;Database=manuais;Username=manuais;Password=manuais")
 
-    ''' <summary>
-    ''' Runs sql with @p0, @p1... bound to valores; returns the first column of the first row.
-    ''' </summary>
     Public Function Ligar(ByVal sql As String) As NpgsqlConnection
         Dim con As New NpgsqlConnection(Ligacao)
         con.Open()
-        Using cmd As New NpgsqlCommand(sql, con)
-            cmd.ExecuteNonQuery()
-        End Using
+        Comando(con, sql).ExecuteNonQuery()
         Return con
     End Function
 
+    ''' <summary>
+    ''' Runs sql with @p0, @p1... bound to valores; returns the first column of the first row.
+    ''' </summary>
     Public Function Exec(ByVal sql As String, ParamArray valores() As Object) As Object
         Using con As New NpgsqlConnection(Ligacao)
             con.Open()
-            Using cmd As New NpgsqlCommand(sql, con)
-                For i As Integer = 0 To valores.Length - 1
-                    cmd.Parameters.AddWithValue("p" & i, valores(i))
-                Next
-                Return cmd.ExecuteScalar()
-            End Using
+            Return Comando(con, sql, valores).ExecuteScalar()
         End Using
     End Function
 
     Public Function Tabela(ByVal sql As String, ParamArray valores() As Object) As DataTable
         Using con As New NpgsqlConnection(Ligacao)
             con.Open()
-            Using cmd As New NpgsqlCommand(sql, con)
-                For i As Integer = 0 To valores.Length - 1
-                    cmd.Parameters.AddWithValue("p" & i, valores(i))
-                Next
-                Dim t As New DataTable
-                Using leitor = cmd.ExecuteReader()
-                    t.Load(leitor)
-                End Using
-                Return t
+            Dim t As New DataTable
+            Using leitor = Comando(con, sql, valores).ExecuteReader()
+                t.Load(leitor)
             End Using
+            Return t
         End Using
+    End Function
+
+    Private Function Comando(ByVal con As NpgsqlConnection, ByVal sql As String, ParamArray valores() As Object) As NpgsqlCommand
+        Dim cmd As New NpgsqlCommand(sql, con)
+        For i As Integer = 0 To valores.Length - 1
+            cmd.Parameters.AddWithValue("p" & i, valores(i))
+        Next
+        Return cmd
     End Function
 End Module
