@@ -161,6 +161,7 @@ Public Class JConfEstadosManuais
         ' The delete and the log entry happen only when CheckPodeApagarEstadoManual allows it.
         If sManuais.CheckPodeApagarEstadoManual(estado.IdEstado) Then
             sManuais.ApagaEstado(estado.IdEstado)
+            LVEstados.Items.Remove(item)
 
             ' For example, this gives "Estado com ID 3, descricao Novo, não ativo." for an
             ' inactive state.

@@ -131,14 +131,18 @@ Public Class JEditarManual
 
 					Dim Ic As Integer = CInt(Me.cmbAno.SelectedValue)
 
-                    ' Disciplina and Autores are read-only as designed, so these copies only
-                    ' happen if something makes them editable.
+                    ' Disciplina, Autores and Editora are read-only as designed, so these copies
+                    ' only happen if something makes them editable.
                     If txtDisciplina.ReadOnly = False Then
                         dto.Disciplina = txtDisciplina.Text
                     End If
 
                     If txtAutores.ReadOnly = False Then
                         dto.Autores = txtAutores.Text
+                    End If
+
+                    If txtEditora.ReadOnly = False Then
+                        dto.Editora = txtEditora.Text
                     End If
 
                     ' When Novo is True nothing is saved; the form only closes.

@@ -64,7 +64,7 @@ Public Class JEditarManualGeral
         txtEditora.Text = dto.Editora
         txtDisciplina.Text = dto.Disciplina
         txtISBN.Text = dto.ISBN
-        txtPreco.Text = dto.Preco
+        txtPreco.Text = dto.PrecoReferencia
         txtAutores.Text = dto.Autores
         txtCodigo.Text = dto.Codigo
 

@@ -54,6 +54,8 @@ Public Class EcrasTests
             ecra.btnApagaEstado.PerformClick()
             Aberto(Of MyYesOrNoMessageBox)().BtSim.PerformClick()
         Next
+        Assert.Equal({"Novo"}, ecra.LVEstados.Items.Select(Function(i) i.SubItems(0).Text).ToArray())
+        ecra.btGravar.PerformClick()
 
         Assert.Equal({"Novo"}, LinhasBd("SELECT Descricao FROM dalsase.EstadoManual"))
         Assert.Equal({"GESTÃO STOCKS APAGAR ESTADO MANUAL ESCOLAR|Estado com ID " & livre & ", descricao Perdido, não ativo.|" & livre},

@@ -96,12 +96,15 @@ Public Class EdicaoTests
         editor.btGravar.PerformClick()
         Assert.Equal("Não introduziu um valor válido", Mensagem())
         editor.txtPreco.Text = "15,5"
+        editor.txtEditora.Text = "Areal Editores"
         editor.btGravar.PerformClick()
 
         Assert.Null(Aberto(Of JEditarManual)())
         Assert.Null(Aberto(Of JListarManuais)())
         Assert.Equal(1, gravou)
         Assert.Equal(15.5D, CDec(Bd.Exec("SELECT Preco FROM dalident.ManualEscolarAnoLetivo WHERE Pk_ManualEscolarAnoLetivo = @p0", mat)))
+        Assert.Equal({"Areal Editores"}, LinhasBd("SELECT DISTINCT m.Editora FROM dalident.ManualEscolar m JOIN dalident.ManualEscolarAnoLetivo a ON a.Fk_ManualEscolar = m.Pk_ManualEscolar " &
+                                                  "WHERE a.Pk_ManualEscolarAnoLetivo = @p0", mat))
         Assert.Equal({"EDITAR MANUAL ESCOLAR POR UTILIZADOR INOVAR|Manual escolar modificado|" & mat},
                      LinhasBd("SELECT Titulo, Cabecalho, TargetId FROM dalsase.LogManuaisEscolares"))
     End Sub
@@ -145,7 +148,8 @@ Public Class EdicaoTests
 
     <Fact>
     Public Sub EditarManual_GravaTituloEAnoRecorrente()
-        Dim id = NovoManual("Matemática A", "111", "Matemática", 14, escolaA)
+        Dim id = NovoManual("Matemática A", "111", "Matemática", 14, escolaA, preco:=24.9)
+        Bd.Exec("UPDATE dalident.ManualEscolar SET PrecoReferencia = 26.5")
         Dim ecra = AbreEdicao(Registado(id))
         Assert.False(ecra.PnlSuperior.Visible)
         Assert.Equal(14, ecra.cmbAno.SelectedValue)
@@ -155,8 +159,8 @@ Public Class EdicaoTests
 
         Assert.Null(Aberto(Of JEditarManualGeral)())
         Assert.Equal(1, gravou)
-        Assert.Equal({"Matemática A - 2ª ed.|111|14|False|True|" & escolaA},
-                     LinhasBd("SELECT m.Titulo, m.Isbn, a.Fk_AnoEscolar, a.Profissional, a.Recorrente, a.Fk_EscolaAgrupamento " &
+        Assert.Equal({"Matemática A - 2ª ed.|111|26,50|24,90|14|False|True|" & escolaA},
+                     LinhasBd("SELECT m.Titulo, m.Isbn, m.PrecoReferencia, a.Preco, a.Fk_AnoEscolar, a.Profissional, a.Recorrente, a.Fk_EscolaAgrupamento " &
                               "FROM dalident.ManualEscolar m JOIN dalident.ManualEscolarAnoLetivo a ON a.Fk_ManualEscolar = m.Pk_ManualEscolar"))
     End Sub
 
@@ -176,6 +180,7 @@ Public Class EdicaoTests
         ecra.btGravar.PerformClick()
         Aberto(Of MyYesOrNoMessageBox)().BtSim.PerformClick()
         Assert.Equal("222", isbnDoRegisto())
+        Assert.Equal({"Matemática A"}, LinhasBd("SELECT Titulo FROM dalident.ManualEscolar WHERE Isbn = '222'"))
         Assert.Null(Aberto(Of JEditarManualGeral)())
         Assert.Equal(1, gravou)
         Assert.Equal({"Manual escolar modificado - ISBN 222 com os dados do manual com ISBN 111"}, LinhasBd("SELECT Cabecalho FROM dalsase.LogManuaisEscolares"))

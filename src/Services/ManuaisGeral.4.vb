@@ -52,9 +52,12 @@ Partial Public Class ManuaisGeral
 
     ''' <summary>
     ''' Saves the catalogue textbook and its year-textbook record, inserting each whose key is 0, and
-    ''' writes the keys back to dto.
+    ''' writes the keys back to dto. The catalogue entry saved is the one of dto's ISBN when there is
+    ''' one, else the one of dto's own key.
     ''' </summary>
     Public Sub SaveManual(ByVal dto As Manual, ByVal Utilizador As String)
+        Dim idPeloIsbn As Integer = DevIdManualPeloIsbn(dto.ISBN)
+        If idPeloIsbn > 0 Then dto.IDManual = idPeloIsbn
         Dim manual As New DALIDENT.ManualEscolar(dto.IDManual)
         With manual
             .Titulo = dto.Titulo
@@ -88,15 +91,13 @@ Partial Public Class ManuaisGeral
 
     ''' <summary>
     ''' Saves a new year-textbook record and returns "", or returns why not: the school already offers
-    ''' that ISBN for that grade, teaching type and school year. A textbook with no catalogue key takes
-    ''' the catalogue entry of its ISBN, when there is one. dto keeps its year-record key (0 for a new
-    ''' record), by which the screen logs an insertion.
+    ''' that ISBN for that grade, teaching type and school year. dto keeps its year-record key (0 for a
+    ''' new record), by which the screen logs an insertion.
     ''' </summary>
     Public Function VerificaGravaManual(ByVal dto As Manual, ByVal Utilizador As String) As String
         If DevIdManualEscolarAnoLetivo(dto) > 0 Then
             Return "Já existe um manual com o ISBN " & dto.ISBN & " nesta escola, para este ano escolar e ano letivo."
         End If
-        If dto.IDManual = 0 Then dto.IDManual = DevIdManualPeloIsbn(dto.ISBN)
         Dim idRegisto As Integer = dto.ID_ManualEscolarAnoLetivo
         SaveManual(dto, Utilizador)
         dto.ID_ManualEscolarAnoLetivo = idRegisto
@@ -115,7 +116,7 @@ Partial Public Class ManuaisGeral
         Dim nomesEscolas As Dictionary(Of Integer, String) = New Escolas().DaDicIdNomeEscolaAgrupamento(False)
         For Each m In Manuais
             For Each escola In Escolas
-                Dim registo As New Manual(DevIdManualPeloIsbn(m.ISBN), m.Titulo, m.Editora, m.ISBN, m.Autores, m.Codigo, m.PrecoReferencia, m.Disciplina,
+                Dim registo As New Manual(0, m.Titulo, m.Editora, m.ISBN, m.Autores, m.Codigo, m.PrecoReferencia, m.Disciplina,
                                           m.Fk_AnoEscolarRef, escola, m.AnoLetivo, m.UnidadesIniciais, m.Disponivel, 0, Profissional, m.Recorrente,
                                           m.Fk_AnoEscolar, m.Preco, m.Ativo)
                 registo.ID_ManualEscolarAnoLetivo = DevIdManualEscolarAnoLetivo(registo)
