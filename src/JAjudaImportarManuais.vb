@@ -4,9 +4,9 @@ Public Class JAjudaImportarManuais
     Public Sub PopulateForm(ByVal Programa As TipoPrograma)
 
 
-        Dim UrlReferente As String = System.Web.HttpContext.Current.Request.UrlReferrer.GetLeftPart(System.UriPartial.Path)
+        Dim UrlReferente As String = If(System.Web.HttpContext.Current.Request.UrlReferrer?.GetLeftPart(System.UriPartial.Path), "")
         Dim LastIndexOf As Integer = UrlReferente.LastIndexOf("/")
-        ' With no slash, the viewer keeps its default content.
+        ' With no referrer, or no slash, the viewer keeps its default content.
         If LastIndexOf < 0 Then Exit Sub
 
         Dim UrlWebSite As String = UrlReferente.Substring(0, LastIndexOf)

@@ -158,7 +158,8 @@ Public Class JConfEstadosManuais
             Return "Selecione o estado a anular!"
         End If
 
-        ' The delete and the log entry happen only when CheckPodeApagarEstadoManual allows it.
+        ' The delete and the log entry happen only when CheckPodeApagarEstadoManual allows it;
+        ' otherwise the refusal is returned.
         If sManuais.CheckPodeApagarEstadoManual(estado.IdEstado) Then
             sManuais.ApagaEstado(estado.IdEstado)
             LVEstados.Items.Remove(item)
@@ -170,6 +171,8 @@ Public Class JConfEstadosManuais
             Dim newDada As New DadosLog(detalhes, cabecalho, "", Nothing)
             Dim logServ As New ManuaisLog(TipoPrograma.SASE, estado.IdEstado, newDada, AnoEconomico, AnoLetivo, IP, Username)
             logServ.SaveLog("GESTÃO STOCKS APAGAR ESTADO MANUAL ESCOLAR")
+        Else
+            Return "O estado " & estado.Descricao & " está a ser utilizado e não pode ser apagado!"
         End If
         Return ""
     End Function

@@ -155,10 +155,11 @@ Public Class JEditarManualGeral
         If Not Novo Then
 
             ' For an existing record with no school year, the year is taken from the selected
-            ' code, and the reference year defaults to the same value.
+            ' code, and the reference year defaults to the same value. The typed ISBN is kept.
             If dto.Fk_AnoEscolar = 0 Then
                 '----  Manuais 106 - novo manual
 
+                dto.ISBN = isbnAnterior
                 dto.AtualizaAnoTipoEnsinoPeloCodigoAno(CodigoAno)
 
                 If dto.Fk_AnoEscolarRef = 0 Then
@@ -192,6 +193,7 @@ Public Class JEditarManualGeral
                         Return
                     Else
                         dto.ISBN = isbnAnterior
+                        dto.AtualizaAnoTipoEnsinoPeloCodigoAno(CodigoAno)
                         sManuais.SaveManual(dto, Extra)
                         Me.Close()
                         Me.Dispose()

@@ -355,15 +355,20 @@ Public Class JImportarManuais : Inherits InovarMais.Core.Web.FormBase
         ' LastRowNum is the index of the last row, not a count, so the loop includes it.
         For rowIndex As Integer = 0 To rowCount
             Dim row As NPOI.SS.UserModel.IRow = sheet.GetRow(rowIndex)
+            ' A blank row has no row object and is passed over.
+            If row Is Nothing Then Continue For
             If rowIndex = 0 Then
 
-                ' The column count is fixed by the cells in row 0, named "Col 1", "Col 2" and so
-                ' on.
+                ' The columns are named "Col 1", "Col 2" and so on, first from the cells in row 0.
                 For j As Integer = 0 To row.Cells.Count - 1
                     Data.Columns.Add("Col " & j + 1, GetType(String))
                 Next
                 Data.AcceptChanges()
             End If
+            ' A row with more cells than the columns so far adds the columns it needs.
+            For j As Integer = Data.Columns.Count To row.Cells.Count - 1
+                Data.Columns.Add("Col " & j + 1, GetType(String))
+            Next
 
             ' Row 0 is added as data as well, so the header reaches ImportarDeExcel as an ordinary
             ' row.
@@ -578,6 +583,7 @@ Public Class JImportarManuais : Inherits InovarMais.Core.Web.FormBase
             End Try
             totalLidas += 1
         End While
+        MyReader.Close()
 
         ' lst is replaced only at the end, so the list never shows a partial result.
         lst = lstManuais
@@ -637,14 +643,12 @@ Public Class JImportarManuais : Inherits InovarMais.Core.Web.FormBase
 
             Dim reader As Excel.IExcelDataReader
 
-            If Ext.ToUpper = "XLSX" Then
-                reader = Excel.ExcelReaderFactory.CreateOpenXmlReader(fs)
-            Else
-                reader = Excel.ExcelReaderFactory.CreateBinaryReader(fs)
-            End If
-
-
             Try
+                If Ext.ToUpper = "XLSX" Then
+                    reader = Excel.ExcelReaderFactory.CreateOpenXmlReader(fs)
+                Else
+                    reader = Excel.ExcelReaderFactory.CreateBinaryReader(fs)
+                End If
 
                 reader.IsFirstRowAsColumnNames = True
 
@@ -656,9 +660,10 @@ Public Class JImportarManuais : Inherits InovarMais.Core.Web.FormBase
                 Return Data
 
             Catch ex As Exception
-                ' Returning Nothing makes ImportarDeExcel exit without touching lst, which keeps
+                ' The file is closed and the error goes on to Iniciar, which shows it; lst keeps
                 ' its previous contents.
-                Return Nothing
+                fs.Close()
+                Throw
             End Try
 
         End If
@@ -776,7 +781,8 @@ Public Class JImportarManuais : Inherits InovarMais.Core.Web.FormBase
                     End If
                 End If
             Catch ex As Exception
-                System.Diagnostics.Debugger.Break()
+                ErrosImportar &= "A linha '" & colValue(0) & "' não foi lida: " & ex.Message & vbCrLf
+                If System.Diagnostics.Debugger.IsAttached Then System.Diagnostics.Debugger.Break()
             End Try
             totalLidas += 1
 

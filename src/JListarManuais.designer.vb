@@ -90,7 +90,7 @@ Partial Class JListarManuais
         Me.DGDados.RowsDefaultCellStyle = DataGridViewCellStyle2
         Me.DGDados.RowTemplate.DefaultCellStyle.FormatProvider = New System.Globalization.CultureInfo("pt-PT")
         Me.DGDados.ScrollBars = Gizmox.WebGUI.Forms.ScrollBars.Vertical
-        Me.DGDados.SelectionMode = Gizmox.WebGUI.Forms.DataGridViewSelectionMode.FullColumnSelect
+        Me.DGDados.SelectionMode = Gizmox.WebGUI.Forms.DataGridViewSelectionMode.FullRowSelect
         Me.DGDados.Size = New System.Drawing.Size(782, 398)
         Me.DGDados.TabIndex = 0
         '

@@ -35,6 +35,8 @@ Public Class WarningOnDirty : Implements IDisposable
   ''' <param name="ctrl">The name od the button control that will trigger the funtionality</param>
   ''' <remarks></remarks>
   Public Sub SetWarningControl(ByVal ctrl As Button)
+    ' The previous button, if any, stops restoring on its clicks.
+    CleanWarningControl()
     gCtrl = ctrl
     ' Captured once here; every restore writes back this exact value, whatever was appended since.
     gWOriginalStyle = ctrl.CustomTemplate
@@ -57,11 +59,11 @@ Public Class WarningOnDirty : Implements IDisposable
   ''' <param name="ctrl"></param>
   ''' <remarks></remarks>
   Public Sub SetControlsToHandlerWhenDirty(ByVal ParamArray ctrl() As Control)
+    ' Handlers on previously watched controls are removed before the list is replaced.
+    Disable()
     ' First initialize bc object implementing IDisposable 
     gWatchedCtrls = New List(Of Control)
 
-    ' Replaces the list only; handlers already added to previously watched controls are not
-    ' removed here.
     AddControlsToHandlerWhenDirty(ctrl)
   End Sub
 
@@ -158,9 +160,9 @@ Public Class WarningOnDirty : Implements IDisposable
 
     If Not gEnabled Then Return
 
-    ' Appends to the button's current template, e.g. "Btn" with "AlertGravar" becomes "Btn
-    ' AlertGravar".
-    gCtrl.CustomTemplate = String.Join(" ", gCtrl.CustomTemplate, gWStyle)
+    ' Appends to the button's captured template, e.g. "Btn" with "AlertGravar" becomes "Btn
+    ' AlertGravar", however often it is painted.
+    gCtrl.CustomTemplate = String.Join(" ", gWOriginalStyle, gWStyle)
     Styler.ForceApply(gCtrl)
 
     _dirtyChangedExternalAction?.Invoke()

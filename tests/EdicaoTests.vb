@@ -186,6 +186,22 @@ Public Class EdicaoTests
         Assert.Equal({"Manual escolar modificado - ISBN 222 com os dados do manual com ISBN 111"}, LinhasBd("SELECT Cabecalho FROM dalsase.LogManuaisEscolares"))
     End Sub
 
+    ''' <summary>
+    ''' A new ISBN that no other textbook has is saved with the chosen year, on a record with or without a year.
+    ''' </summary>
+    <Fact>
+    Public Sub EditarManual_IsbnNovoGravaComOAnoEscolhido()
+        For Each ano In {0, 14}
+            Dim id = NovoManual("Matemática A", "1" & ano, "Matemática", ano, escolaA)
+            Dim ecra = AbreEdicao(Registado(id))
+            ecra.txtISBN.Text = "9" & ano
+            ecra.cmbAno.SelectedValue = 99914
+            ecra.btGravar.PerformClick()
+            Assert.Equal({"9" & ano & "|14|False|True"}, LinhasBd("SELECT m.Isbn, a.Fk_AnoEscolar, a.Profissional, a.Recorrente FROM dalident.ManualEscolar m " &
+                                                            "JOIN dalident.ManualEscolarAnoLetivo a ON a.Fk_ManualEscolar = m.Pk_ManualEscolar WHERE a.Pk_ManualEscolarAnoLetivo = @p0", id))
+        Next
+    End Sub
+
     <Fact>
     Public Sub AssociarEscola_CopiaOManualParaOutraEscola()
         Dim id = NovoManual("Matemática A", "111", "Matemática", 14, escolaA)

@@ -126,6 +126,7 @@ Public Class ImportarTests
 
     ''' <summary>
     ''' .xls is read by NPOI with the header as a data row; .xlsx by ExcelDataReader with the header as column names.
+    ''' A blank row of the .xls is passed over, and a row with more cells than the header is read.
     ''' </summary>
     <Theory>
     <InlineData("xls")>
@@ -133,9 +134,11 @@ Public Class ImportarTests
     Public Sub Excel_ListaAsLinhas(ByVal ext As String)
         Dim livro As NPOI.SS.UserModel.IWorkbook = If(ext = "xls", CType(New NPOI.HSSF.UserModel.HSSFWorkbook, NPOI.SS.UserModel.IWorkbook), New NPOI.XSSF.UserModel.XSSFWorkbook)
         Dim folha = livro.CreateSheet("Manuais")
-        For Each linha In {Cabecalho, Mat4}
-            Dim r = folha.CreateRow(folha.PhysicalNumberOfRows)
-            For Each valor In linha.Split(";"c)
+        Dim conteudo = {Cabecalho, Mat4, Nothing, Mat4.Replace("9781", "9789") & ";nota"}
+        For n = 0 To conteudo.Length - 1
+            If conteudo(n) Is Nothing Then Continue For
+            Dim r = folha.CreateRow(If(ext = "xls", n, folha.PhysicalNumberOfRows))
+            For Each valor In conteudo(n).Split(";"c)
                 r.CreateCell(r.PhysicalNumberOfCells).SetCellValue(valor)
             Next
         Next
@@ -146,7 +149,7 @@ Public Class ImportarTests
         Dim f = Abre()
         f.OpenFileDialog1.ChooseFile(ficheiro, "manuais." & ext)
         f.btImportarExcel.PerformClick()
-        Assert.Equal({"Matemática|4|9781|Mat 4|Porto|Ana|12,50"}, Linhas(f))
+        Assert.Equal({"Matemática|4|9781|Mat 4|Porto|Ana|12,50", "Matemática|4|9789|Mat 4|Porto|Ana|12,50"}, Linhas(f))
         Assert.Null(Aberto(Of JErrosProgressBar)())
     End Sub
 

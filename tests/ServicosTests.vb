@@ -97,11 +97,12 @@ Public Class ServicosTests
     Public Sub SaveManuaisAlunos_NumeraOsSemNumeroEMarcaOEmprestimo()
         Dim c = Candidatura(1, 2024, 14)
         Dim m = Oferta(Catalogo("Matemática 10"), 14, 1, 2024)
-        Dim itens = {0, 5, 0}.Select(Function(n) New ManuaisAlunos(0, n, #9/15/2024#, Nothing, "10A", 0, 12.5, False, #1/1/1900#, c, m, False)).ToList
+        Dim itens = {0, 5, 0}.Select(Function(n) New ManuaisAlunos(0, n, #9/15/2024#, Nothing, "10A", 0, 12.5, False, #1/1/1900#, c, m, n = 5)).ToList
         Servico.SaveManuaisAlunos(itens, "prof")
         Dim sql = "SELECT NRegisto FROM dalsase.ManualEscolarAluno WHERE Fk_Candidatura = @p0 AND Fk_ManualEscolarAnoLetivo = @p1 ORDER BY Pk_ManualEscolarAluno"
         Assert.Equal({1, 5, 2}, Inteiros(sql, c, m))
         Assert.True(TemEmprestimo(c))
+        Assert.Equal({5}, Inteiros("SELECT NRegisto FROM dalsase.ManualEscolarAluno WHERE Bolsa"))
         ' The keys were written back: saving again updates the same rows.
         Servico.SaveManuaisAlunos(itens, "prof")
         Assert.Equal({1, 5, 2}, Inteiros(sql, c, m))

@@ -253,14 +253,14 @@ Partial Public Class ManuaisGeral
     End Sub
 
     Public Sub SaveManuaisAlunos(lmanuais As List(Of Models.ManuaisAlunos), Utilizador As String)
-        Dim nregisto As Integer = 0
+        Dim nregisto As Integer = DevMaxNRegistoManualAluno(lmanuais(0).IdCandidatura)
         For Each manualuno In lmanuais
 
             Dim manual As New ManualEscolarAluno(manualuno.IdManualAluno)
 
-            ' Numbering for items without a number restarts at 1 on every call and ignores numbers
-            ' already stored or present in the list. For example, items with NRegisto 0, 5, 0
-            ' become 1, 5, 2. DevMaxNRegistoManualAluno is not consulted here.
+            ' Items without a number are numbered on from the highest number already stored for
+            ' the first item's candidatura, ignoring numbers present in the list. For example,
+            ' with none stored, items with NRegisto 0, 5, 0 become 1, 5, 2.
             Dim nr As Integer = manualuno.NRegisto
             If nr = 0 Then
                 nr = nregisto + 1
@@ -278,14 +278,15 @@ Partial Public Class ManuaisGeral
             manual.Valor = manualuno.Valor
             manual.Subsidio = manualuno.Subsidio
             manual.Devolucao = manualuno.Devolucao
+            manual.Bolsa = manualuno.Bolsa
             manual.Save(Utilizador)
             ' The generated key is written back to the model so that a later save of the same
             ' object updates the row instead of inserting another one.
             manualuno.IdManualAluno = manual.Pk_ManualEscolarAluno
         Next
 
-        ' The list must hold at least one item, because an empty list fails on this index after
-        ' the loop has saved nothing. Only the first item's candidatura gets EmprestimoLivros set,
+        ' The list must hold at least one item, because an empty list fails on its first index
+        ' before anything is saved. Only the first item's candidatura gets EmprestimoLivros set,
         ' so every item in one call should belong to the same candidatura.
         Dim objCandidatura As New Candidatura(lmanuais(0).IdCandidatura)
         If objCandidatura.IsNew Then
