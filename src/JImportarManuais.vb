@@ -357,18 +357,13 @@ Public Class JImportarManuais : Inherits InovarMais.Core.Web.FormBase
             Dim row As NPOI.SS.UserModel.IRow = sheet.GetRow(rowIndex)
             ' A blank row has no row object and is passed over.
             If row Is Nothing Then Continue For
-            If rowIndex = 0 Then
 
-                ' The columns are named "Col 1", "Col 2" and so on, first from the cells in row 0.
-                For j As Integer = 0 To row.Cells.Count - 1
-                    Data.Columns.Add("Col " & j + 1, GetType(String))
-                Next
-                Data.AcceptChanges()
-            End If
-            ' A row with more cells than the columns so far adds the columns it needs.
+            ' The columns are named "Col 1", "Col 2" and so on, from the cells in row 0 and from
+            ' any later row with more cells than the columns so far.
             For j As Integer = Data.Columns.Count To row.Cells.Count - 1
                 Data.Columns.Add("Col " & j + 1, GetType(String))
             Next
+            Data.AcceptChanges()
 
             ' Row 0 is added as data as well, so the header reaches ImportarDeExcel as an ordinary
             ' row.
@@ -681,8 +676,6 @@ Public Class JImportarManuais : Inherits InovarMais.Core.Web.FormBase
         Dim Ext As String = strX(strX.Length - 1).ToUpper()
 
         Dim Data = LerExcel(FilePath, Ext)
-
-        If Data Is Nothing Then Exit Sub
 
         Dim DIC As Dictionary(Of String, Integer) = sAnos.DaDicionarioAnosEscolaresIds
         ' A VB array bound is the upper index, so this holds Columns.Count + 1 slots. The slot
