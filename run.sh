@@ -11,7 +11,11 @@ if ! command -v mono >/dev/null || ! command -v pg_ctlcluster >/dev/null; then
   apt-get update -q && DEBIAN_FRONTEND=noninteractive apt-get install -y -q mono-complete postgresql
 fi
 versao=$(ls /etc/postgresql | sort -n | tail -1)
-pg_ctlcluster "$versao" main status >/dev/null 2>&1 || pg_ctlcluster "$versao" main start
+# a server that does not answer on its socket leaves a pid file and socket lock behind: they are stale, and would stop a new start
+if ! pg_isready -q; then
+  rm -f "/var/lib/postgresql/$versao/main/postmaster.pid" /var/run/postgresql/.s.PGSQL.5432*
+  pg_ctlcluster "$versao" main start
+fi
 sql() { runuser -u postgres -- psql -q -tA -c "$1"; }
 [ "$(sql "SELECT 1 FROM pg_roles WHERE rolname='manuais'")" = 1 ] || sql "CREATE ROLE manuais LOGIN PASSWORD 'manuais'"
 [ "$(sql "SELECT 1 FROM pg_database WHERE datname='manuais'")" = 1 ] || sql "CREATE DATABASE manuais OWNER manuais"
