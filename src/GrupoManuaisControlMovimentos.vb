@@ -154,13 +154,13 @@ Public Class GrupoManuaisControlMovimentos
             Exit Sub
         End If
 
-        Dim Lista As New JLstRegistoManEntradaSaida
-        AddHandler Lista.FormClosed, AddressOf RegManClosed
+        Dim jRegistos As New JLstRegistoManEntradaSaida
+        AddHandler jRegistos.FormClosed, AddressOf RegManClosed
 
         Dim Escola = Dictionaries.Try(DicEscolas, Manual.IDEscola, "")
-        Lista.PopulateForm(Manual, Escola)
+        jRegistos.PopulateForm(Manual, Escola)
 
-        Lista.ShowDialog()
+        jRegistos.ShowDialog()
     End Sub
 
     Private Sub RegManClosed(ByVal sender As Object, ByVal e As System.EventArgs)
@@ -213,13 +213,13 @@ Public Class GrupoManuaisControlMovimentos
             Exit Sub
         End If
 
-        Dim Lista As New JLstRegistoManEntradaSaida
-        AddHandler Lista.FormClosed, AddressOf RegManClosed
+        Dim jRegistos As New JLstRegistoManEntradaSaida
+        AddHandler jRegistos.FormClosed, AddressOf RegManClosed
 
         Dim Escola = Dictionaries.Try(DicEscolas, Manual.IDEscola, "")
-        Lista.PopulateForm(Manual, Escola)
+        jRegistos.PopulateForm(Manual, Escola)
 
-        Lista.ShowDialog()
+        jRegistos.ShowDialog()
     End Sub
 
 

@@ -132,12 +132,12 @@ Public Class JConfEstadosManuais
             Return
         End If
 
-        Dim ORCB = New MyYesOrNoMessageBox
-        ORCB.TituloMensagem = "Apagar"
-        ORCB.ConteudoMensagem = "Apagar Registo seleccionado ?"
-        AddHandler ORCB.BotaoSimClicked, New MyYesOrNoMessageBox.BotaoSimClickedEventHandler(AddressOf ApagaEstado)
+        Dim pergunta = New MyYesOrNoMessageBox
+        pergunta.TituloMensagem = "Apagar"
+        pergunta.ConteudoMensagem = "Apagar Registo seleccionado ?"
+        AddHandler pergunta.BotaoSimClicked, New MyYesOrNoMessageBox.BotaoSimClickedEventHandler(AddressOf ApagaEstado)
 
-        ORCB.ShowDialog()
+        pergunta.ShowDialog()
     End Sub
 
     Private Sub ApagaEstado()
@@ -168,8 +168,8 @@ Public Class JConfEstadosManuais
             ' inactive state.
             Dim detalhes As String = "Estado com ID " & estado.IdEstado & ", descricao " & estado.Descricao & "," & If(estado.Activo, "", " não") & " ativo."
             Dim cabecalho As String = "Estado dManual Escolar Apagado"
-            Dim newDada As New DadosLog(detalhes, cabecalho, "", Nothing)
-            Dim logServ As New ManuaisLog(TipoPrograma.SASE, estado.IdEstado, newDada, AnoEconomico, AnoLetivo, IP, Username)
+            Dim dadosLog As New DadosLog(detalhes, cabecalho, "", Nothing)
+            Dim logServ As New ManuaisLog(TipoPrograma.SASE, estado.IdEstado, dadosLog, AnoEconomico, AnoLetivo, IP, Username)
             logServ.SaveLog("GESTÃO STOCKS APAGAR ESTADO MANUAL ESCOLAR")
         Else
             Return "O estado " & estado.Descricao & " está a ser utilizado e não pode ser apagado!"

@@ -192,7 +192,7 @@ Public Class JEditarManual
 
 	End Sub
 
-	Private Sub JEditarManualV2_Load(sender As Object, e As EventArgs) Handles Me.Load
+	Private Sub JEditarManual_Load(sender As Object, e As EventArgs) Handles Me.Load
 		' The save button is the control flagged once any control on the form changes.
 		Me.dirtyWarning.SetWarningControl(Me.btGravar)
 		Me.dirtyWarning.SetControlsToHandlerWhenDirty(New Control() {Me})

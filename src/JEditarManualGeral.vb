@@ -133,10 +133,10 @@ Public Class JEditarManualGeral
         Dim NIDAno As Integer = sManuaisGeral.DevIdAnoPeloCodigo(CInt(cmbAno.SelectedValue))
         Dim CodigoAno As Integer = CInt(cmbAno.SelectedValue)
 
-        ' Despite the name, this holds the ISBN typed in the box, not the stored one. It is
-        ' compared with dto.ISBN below to tell whether the ISBN was changed.
-        Dim isbnAnterior As String
-        isbnAnterior = txtISBN.Text
+        ' The ISBN typed in the box. It is compared with dto.ISBN below to tell whether the ISBN
+        ' was changed.
+        Dim isbnNovo As String
+        isbnNovo = txtISBN.Text
 
 
         '-- preenche DTO
@@ -159,7 +159,7 @@ Public Class JEditarManualGeral
             If dto.Fk_AnoEscolar = 0 Then
                 '----  Manuais 106 - novo manual
 
-                dto.ISBN = isbnAnterior
+                dto.ISBN = isbnNovo
                 dto.AtualizaAnoTipoEnsinoPeloCodigoAno(CodigoAno)
 
                 If dto.Fk_AnoEscolarRef = 0 Then
@@ -170,7 +170,7 @@ Public Class JEditarManualGeral
 
             Else
                 '-- update de manual existente 
-                If Not isbnAnterior = dto.ISBN Then
+                If Not isbnNovo = dto.ISBN Then
 
                     '-- verifica se já existe manual com mesmo ano e ISBN, 
                     '-- se existir, pergunta se quer continuar. (ir buscar info) 
@@ -181,7 +181,7 @@ Public Class JEditarManualGeral
 
                     ' Looks for another manual with the typed ISBN in the record's current school
                     ' year before overwriting.
-                    ExisteManual = sManuais.VerificaLivroExiste(isbnAnterior, dto.Fk_AnoEscolar)
+                    ExisteManual = sManuais.VerificaLivroExiste(isbnNovo, dto.Fk_AnoEscolar)
 
                     Dim msg As String
                     msg = ("Já existe um manual com o mesmo ISBN e ano. " & vbCrLf & " Se continuar irá " _
@@ -192,7 +192,7 @@ Public Class JEditarManualGeral
                         MyMsg.YN(msg, AddressOf ConfirmarGravar, dto)
                         Return
                     Else
-                        dto.ISBN = isbnAnterior
+                        dto.ISBN = isbnNovo
                         dto.AtualizaAnoTipoEnsinoPeloCodigoAno(CodigoAno)
                         sManuais.SaveManual(dto, Extra)
                         Me.Close()
@@ -262,10 +262,10 @@ Public Class JEditarManualGeral
         Dim m As Manual = CType(Man1, Manual)
         Dim NOldISBN As String = m.ISBN
 
-        Dim NnewIDAno As Integer = CInt(cmbAno.SelectedValue)
+        Dim CodigoAno As Integer = CInt(cmbAno.SelectedValue)
 
         m.ISBN = txtISBN.Text
-        m.AtualizaAnoTipoEnsinoPeloCodigoAno(NnewIDAno)
+        m.AtualizaAnoTipoEnsinoPeloCodigoAno(CodigoAno)
         Dim Extra As String = IP & " » " & Username
 
 

@@ -221,7 +221,7 @@ Public Class JImportarManuais : Inherits InovarMais.Core.Web.FormBase
             Exit Sub
         End If
 
-        Dim Regular = rdProfissional.Checked()
+        Dim Profissional = rdProfissional.Checked
         Dim IncluirManuaisJaGuardados As Boolean = False
 
         Dim strErr As String = ""
@@ -233,7 +233,7 @@ Public Class JImportarManuais : Inherits InovarMais.Core.Web.FormBase
         Dim FileBytes() As Byte = System.IO.File.ReadAllBytes(File)
         Dim logD As New DadosLog("", "Importacoes de Manuais", FileName, FileBytes)
 
-        strErr = sManuais.SaveManuaisImportados(lstManuais, lstEscolas, Regular, IncluirManuaisJaGuardados, NomeUtilizadorParaLOGS)
+        strErr = sManuais.SaveManuaisImportados(lstManuais, lstEscolas, Profissional, IncluirManuaisJaGuardados, NomeUtilizadorParaLOGS)
         Dim logs = New Services.ManuaisLog(Prog, logD, AnoEconomico, AnoLetivo, Ip, Username)
         ' The log is written before the error check, so it is saved after a failed save as well.
         logs.SaveLog("Registo de Importação/Alteração de Manuais")
@@ -266,8 +266,8 @@ Public Class JImportarManuais : Inherits InovarMais.Core.Web.FormBase
         ' The button's Tag ("CSV" or "Excel") rides on the dialog so FileOk knows which extensions
         ' to accept.
         OpenFileDialog1.Tag = objBt.Tag
-        Dim strCSV As String = objBt.Tag
-        OpenFileDialog1.Title = "Manuais para o Ano Letivo - " & AnoLetivoTexto & " (" & strCSV & ")"
+        Dim strTipo As String = objBt.Tag
+        OpenFileDialog1.Title = "Manuais para o Ano Letivo - " & AnoLetivoTexto & " (" & strTipo & ")"
 
         Dim result As DialogResult = OpenFileDialog1.ShowDialog()
     End Sub
@@ -449,22 +449,22 @@ Public Class JImportarManuais : Inherits InovarMais.Core.Web.FormBase
 
 
     ''' <summary>
-    ''' Makes three copies of the manual: i = 0..2 gives DescAno 10, 11, 12 and strRef 14, 15, 16.
-    ''' strRef is passed in two argument positions.
+    ''' Makes three copies of the manual: i = 0..2 gives DescAno 10, 11, 12 and RefAno 14, 15, 16.
+    ''' RefAno is passed in two argument positions.
     ''' </summary>
     Public Function CriarLinhasPorAnoProfissionalRecorrente(Manual As Manual, Prof As Boolean, Rec As Boolean) As List(Of Manual)
 
         Dim lstRes As New List(Of Manual)
         Dim i As Integer
 
-        Dim strRef As Integer
+        Dim RefAno As Integer
         For i = 0 To 2
-            strRef = 14 + i
-            Dim strAno As Integer = 10 + i
+            RefAno = 14 + i
+            Dim Ano As Integer = 10 + i
 
-            Dim Mn As New Manual(0, Manual.Titulo, Manual.Editora, Manual.ISBN, Manual.Autores, "", Manual.PrecoReferencia, Manual.Disciplina, strRef, Manual.IDEscola, Manual.AnoLetivo, 0.0,
-                      True, 0, Prof, Rec, strRef, Manual.Preco, True)
-            Mn.DescAno = strAno.ToString()
+            Dim Mn As New Manual(0, Manual.Titulo, Manual.Editora, Manual.ISBN, Manual.Autores, "", Manual.PrecoReferencia, Manual.Disciplina, RefAno, Manual.IDEscola, Manual.AnoLetivo, 0.0,
+                      True, 0, Prof, Rec, RefAno, Manual.Preco, True)
+            Mn.DescAno = Ano.ToString()
             Mn.PrecoStr = Manual.PrecoStr
             Mn.Disponivel = True
             Mn.TemCamposInvalidos = False
@@ -797,7 +797,7 @@ Public Class JImportarManuais : Inherits InovarMais.Core.Web.FormBase
         End If
     End Sub
 
-    Private Sub JManuaisImportarV2_Load(sender As Object, e As EventArgs) Handles Me.Load
+    Private Sub JImportarManuais_Load(sender As Object, e As EventArgs) Handles Me.Load
         Me.dirtyWarning.SetWarningControl(Me.btGravar)
         ' Changes in the manuals list or the school list turn on the unsaved-changes warning shown
         ' on btGravar.

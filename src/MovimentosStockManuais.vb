@@ -127,7 +127,7 @@ Public Class MovimentosStockManuais
     End Sub
 
     Private Sub AddRow(ByVal r As ManuaisAgrupados.InfoGrupo)
-        Dim bov As Color = If(LV_Manuais.Items.Count Mod 2 = 0, Color.White, Color.FromArgb(240, 240, 240))
+        Dim corBack As Color = If(LV_Manuais.Items.Count Mod 2 = 0, Color.White, Color.FromArgb(240, 240, 240))
         Dim sob = New String() {}
         Dim it As New ListViewItem(sob)
         Dim Nescola, AnoEscolar As String
@@ -156,7 +156,7 @@ Public Class MovimentosStockManuais
         ' Read back as InfoGrupo by LV_Manuais_Click and MostralMovimentosGlobal. Rows inside the
         ' group panel carry a Manual instead.
         it.Tag = r
-        it.BackColor = bov
+        it.BackColor = corBack
         it.ForeColor = Color.DimGray
         it.Font = New System.Drawing.Font(Font, FontStyle.Regular)
         it.Update()
@@ -344,7 +344,7 @@ Public Class MovimentosStockManuais
 
         For Each r In dic
 
-            Dim bov As Color = If(LV_Stock.Items.Count Mod 2 = 0, Color.White, Color.FromArgb(240, 240, 240))
+            Dim corBack As Color = If(LV_Stock.Items.Count Mod 2 = 0, Color.White, Color.FromArgb(240, 240, 240))
             lvit = New ListViewItem
             Dim m = New ManualStockInfoControl
             m.Visible = False
@@ -363,7 +363,7 @@ Public Class MovimentosStockManuais
             lvit.SubItems.AddRange(New String() {CStr(TER), CStr(TSR), CStr(TotalSt)})
 
             lvit.Tag = r
-            lvit.BackColor = bov
+            lvit.BackColor = corBack
             lvit.ForeColor = Color.DimGray
             lvit.Font = New System.Drawing.Font(Font, FontStyle.Regular)
             lvit.Update()
@@ -491,13 +491,13 @@ Public Class MovimentosStockManuais
         Dim li As ListViewItem
         li = LV_Stock.SelectedItem
         If li Is Nothing Then Exit Sub
-        Dim li2 As ManualStockInfoControl
-        li2 = UiExtensions.TryCastObjectPanelTo(Of ManualStockInfoControl)(li)
-        If li2 Is Nothing Then Exit Sub
+        Dim detalhe As ManualStockInfoControl
+        detalhe = UiExtensions.TryCastObjectPanelTo(Of ManualStockInfoControl)(li)
+        If detalhe Is Nothing Then Exit Sub
 
         ' Each click toggles the detail panel and fills it again.
-        li2.Visible = Not li2.Visible
-        li2.PopulateForm()
+        detalhe.Visible = Not detalhe.Visible
+        detalhe.PopulateForm()
 
     End Sub
 End Class

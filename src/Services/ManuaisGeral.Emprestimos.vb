@@ -56,7 +56,7 @@ Partial Public Class ManuaisGeral
                 Dim Turma As String = r.Try(ManualEscolarAluno.Columns.Turma, "")
                 Dim IdEstado As Integer = r.Try(ManualEscolarAluno.Columns.Fk_Estado, 0)
                 Dim ValorManual As Double = r.Try(ManualEscolarAluno.Columns.Valor, 0.0)
-                Dim Subsido As Boolean = r.Try(ManualEscolarAluno.Columns.Subsidio, False)
+                Dim Subsidio As Boolean = r.Try(ManualEscolarAluno.Columns.Subsidio, False)
 
                 Dim Devolucao As Date = r.Try(ManualEscolarAluno.Columns.Devolucao, New Date(1900, 1, 1))
                 Dim IdCandidatura As Integer = r.Try(ManualEscolarAluno.Columns.Fk_Candidatura, 0)
@@ -65,7 +65,7 @@ Partial Public Class ManuaisGeral
 
                 Dim ManualAluno As Models.ManuaisAlunos
                 Dim Bolsa As Boolean = r.Try(ManualEscolarAluno.Columns.Bolsa, False)
-                ManualAluno = New Models.ManuaisAlunos(idalunomanual, NRegisto, datamanual, objManual, Turma, IdEstado, ValorManual, Subsido, Devolucao, IdCandidatura, IdManualAnoEscolar, Bolsa)
+                ManualAluno = New Models.ManuaisAlunos(idalunomanual, NRegisto, datamanual, objManual, Turma, IdEstado, ValorManual, Subsidio, Devolucao, IdCandidatura, IdManualAnoEscolar, Bolsa)
                 ' Only this method sets FK_Aluno. The year-wide query does not select Fk_Aluno, so
                 ' its items keep the default value.
                 ManualAluno.FK_Aluno = r.Try(Candidatura.Columns.Fk_Aluno, 0)
@@ -120,7 +120,7 @@ Partial Public Class ManuaisGeral
                 Dim Turma As String = r.Try(ManualEscolarAluno.Columns.Turma, "")
                 Dim IdEstado As Integer = r.Try(ManualEscolarAluno.Columns.Fk_Estado, 0)
                 Dim ValorManual As Double = r.Try(ManualEscolarAluno.Columns.Valor, 0.0)
-                Dim Subsido As Boolean = r.Try(ManualEscolarAluno.Columns.Subsidio, False)
+                Dim Subsidio As Boolean = r.Try(ManualEscolarAluno.Columns.Subsidio, False)
 
                 Dim Devolucao As Date = r.Try(ManualEscolarAluno.Columns.Devolucao, New Date(1900, 1, 1))
                 Dim IdCandidatura As Integer = r.Try(ManualEscolarAluno.Columns.Fk_Candidatura, 0)
@@ -128,7 +128,7 @@ Partial Public Class ManuaisGeral
 
                 Dim ManualAluno As Models.ManuaisAlunos
                 Dim Bolsa As Boolean = r.Try(ManualEscolarAluno.Columns.Bolsa, False)
-                ManualAluno = New Models.ManuaisAlunos(idalunomanual, NRegisto, datamanual, objManual, Turma, IdEstado, ValorManual, Subsido, Devolucao, IdCandidatura, IdManualAnoEscolar, Bolsa)
+                ManualAluno = New Models.ManuaisAlunos(idalunomanual, NRegisto, datamanual, objManual, Turma, IdEstado, ValorManual, Subsidio, Devolucao, IdCandidatura, IdManualAnoEscolar, Bolsa)
                 Lista.Add(ManualAluno)
             Next
         End If
@@ -254,35 +254,35 @@ Partial Public Class ManuaisGeral
 
     Public Sub SaveManuaisAlunos(lmanuais As List(Of Models.ManuaisAlunos), Utilizador As String)
         Dim nregisto As Integer = DevMaxNRegistoManualAluno(lmanuais(0).IdCandidatura)
-        For Each manualuno In lmanuais
+        For Each manualAluno In lmanuais
 
-            Dim manual As New ManualEscolarAluno(manualuno.IdManualAluno)
+            Dim manual As New ManualEscolarAluno(manualAluno.IdManualAluno)
 
             ' Items without a number are numbered on from the highest number already stored for
             ' the first item's candidatura, ignoring numbers present in the list. For example,
             ' with none stored, items with NRegisto 0, 5, 0 become 1, 5, 2.
-            Dim nr As Integer = manualuno.NRegisto
+            Dim nr As Integer = manualAluno.NRegisto
             If nr = 0 Then
                 nr = nregisto + 1
                 nregisto = nr
-                manualuno.NRegisto = nr
+                manualAluno.NRegisto = nr
             End If
 
 
             manual.NRegisto = nr
-            manual.Data = manualuno.Data
-            manual.Fk_Candidatura = manualuno.IdCandidatura
-            manual.Fk_ManualEscolarAnoLetivo = manualuno.FK_ManualEscolarAnoLetivo
-            manual.Turma = manualuno.Turma
-            manual.Fk_Estado = manualuno.IdEstado
-            manual.Valor = manualuno.Valor
-            manual.Subsidio = manualuno.Subsidio
-            manual.Devolucao = manualuno.Devolucao
-            manual.Bolsa = manualuno.Bolsa
+            manual.Data = manualAluno.Data
+            manual.Fk_Candidatura = manualAluno.IdCandidatura
+            manual.Fk_ManualEscolarAnoLetivo = manualAluno.FK_ManualEscolarAnoLetivo
+            manual.Turma = manualAluno.Turma
+            manual.Fk_Estado = manualAluno.IdEstado
+            manual.Valor = manualAluno.Valor
+            manual.Subsidio = manualAluno.Subsidio
+            manual.Devolucao = manualAluno.Devolucao
+            manual.Bolsa = manualAluno.Bolsa
             manual.Save(Utilizador)
             ' The generated key is written back to the model so that a later save of the same
             ' object updates the row instead of inserting another one.
-            manualuno.IdManualAluno = manual.Pk_ManualEscolarAluno
+            manualAluno.IdManualAluno = manual.Pk_ManualEscolarAluno
         Next
 
         ' The list must hold at least one item, because an empty list fails on its first index
