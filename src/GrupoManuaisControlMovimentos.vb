@@ -71,8 +71,7 @@ Public Class GrupoManuaisControlMovimentos
         For Each l In Lista
             ' Subitems are added below in the same order as the columns: Ativo, Ano Letivo, Ano
             ' Esc., Escola, Preço, Stock and the button.
-            Dim r() As String = {}
-            Dim lvItem = New ListViewItem(r)
+            Dim lvItem = New ListViewItem(New String() {})
 
             Dim chkAtivo As New CheckBox
             chkAtivo.BorderColor = Color.Transparent

@@ -60,8 +60,7 @@ Public Class JConfEstadosManuais
         lItem.BackColor = BkClr
         lItem.ForeColor = System.Drawing.Color.DimGray
 
-        Dim f As New Font(Me.Font, FontStyle.Regular)
-        lItem.Font = f
+        lItem.Font = New Font(Me.Font, FontStyle.Regular)
         LVEstados.Items.Add(lItem)
         lItem.Update()
 

@@ -76,7 +76,6 @@ Public Class JEditarManual
     End Sub
 
     Private Sub PreencheCmbAnos()
-        Dim sEsc As New Escolas
         Dim sAnosEsc As New AnosEscolares
 
         Dim dt As New DataTable
@@ -123,7 +122,6 @@ Public Class JEditarManual
 					Exit Sub
 				Else
 
-					Dim sManuais As New ManuaisGeral
 					' IsNumeric and CDbl both use the current culture, so the decimal separator
 					' must match it.
 					dto.Preco = CDbl(txtPreco.Text)

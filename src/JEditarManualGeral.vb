@@ -127,10 +127,6 @@ Public Class JEditarManualGeral
             Return
         End If
 
-        Dim sManuaisGeral As New ManuaisGeral
-
-        Dim NIDEscola As Integer = CInt(cmbEscola.SelectedValue)
-        Dim NIDAno As Integer = sManuaisGeral.DevIdAnoPeloCodigo(CInt(cmbAno.SelectedValue))
         Dim CodigoAno As Integer = CInt(cmbAno.SelectedValue)
 
         ' The ISBN typed in the box. It is compared with dto.ISBN below to tell whether the ISBN

@@ -94,7 +94,6 @@ Public Class JImportarManuais : Inherits InovarMais.Core.Web.FormBase
         Cursor = Cursors.WaitCursor
         LV_Manuais.Items.Clear()
 
-        Dim i As Integer = 1
         Dim ForeColor As Color = Color.DimGray
         For Each m As Manual In lst
             ' Stripes alternate on the number of rows already added. A red invalid row still
@@ -130,7 +129,6 @@ Public Class JImportarManuais : Inherits InovarMais.Core.Web.FormBase
 
             LV_Manuais.Items.Add(lvi)
             lvi.Update()
-            i = i + 1
         Next
 
         ' With no rows, saving and school choice are hidden and the form shrinks back.
@@ -269,7 +267,7 @@ Public Class JImportarManuais : Inherits InovarMais.Core.Web.FormBase
         Dim strTipo As String = objBt.Tag
         OpenFileDialog1.Title = "Manuais para o Ano Letivo - " & AnoLetivoTexto & " (" & strTipo & ")"
 
-        Dim result As DialogResult = OpenFileDialog1.ShowDialog()
+        OpenFileDialog1.ShowDialog()
     End Sub
 
     Private Sub OpenFileDialog1_FileOk(sender As Object, e As System.ComponentModel.CancelEventArgs) Handles OpenFileDialog1.FileOk
@@ -319,7 +317,7 @@ Public Class JImportarManuais : Inherits InovarMais.Core.Web.FormBase
 
         Catch ex As Exception
             ' Kept for PreencheLV, which shows it together with ErrosImportar.
-            _ErroBarraProgresso = ex.Message.ToString() & vbCrLf & vbCrLf & ex.StackTrace.ToString()
+            _ErroBarraProgresso = ex.Message & vbCrLf & vbCrLf & ex.StackTrace
         Finally
             ' Runs even when reading throws, so PreencheLV still runs and can show the error.
             SetAsyncTaskAsFinished()
@@ -400,7 +398,7 @@ Public Class JImportarManuais : Inherits InovarMais.Core.Web.FormBase
         Else
             ' Takes the first run of digits, so "10" from "10" before the separator.
             Ano = System.Text.RegularExpressions.Regex.Match(arrSeparado(0), "\d+").Value
-            Disciplina = (arrSeparado(1)).Trim
+            Disciplina = arrSeparado(1).Trim
         End If
         ISBN = Colunas(2)
         Titulo = Colunas(1)
@@ -429,7 +427,7 @@ Public Class JImportarManuais : Inherits InovarMais.Core.Web.FormBase
         If Colunas.Length < 7 Then
             Return False
         End If
-        Disciplina = (Colunas(0)).Trim
+        Disciplina = Colunas(0).Trim
         ISBN = Colunas(2)
         Titulo = Colunas(3)
         Editora = Colunas(4)
@@ -543,9 +541,8 @@ Public Class JImportarManuais : Inherits InovarMais.Core.Web.FormBase
                 DIC.TryGetValue(DescAno, RefAno)
 
                 If LinhaCSVValida Then
-                    Dim Preco As Double = RPreco
                     Dim m As New Manual(0, Titulo, Editora, ISBN, Autores, "", RPreco, Disciplina, RefAno, intLinha, AnoLetivo, 0,
-                                      True, 0, False, False, RefAno, Preco, True)
+                                      True, 0, False, False, RefAno, RPreco, True)
                     m.DescAno = DescAno
                     m.PrecoStr = If(StrPreco = "", 0.ToString("0.00"), StrPreco)
                     m.Disponivel = True
@@ -745,9 +742,8 @@ Public Class JImportarManuais : Inherits InovarMais.Core.Web.FormBase
                 DIC.TryGetValue(DescAno, RefAno)
 
                 If LinhaCSVValida Then
-                    Dim Preco As Double = RPreco
                     Dim m As New Manual(0, Titulo, Editora, ISBN, Autores, "", RPreco, Disciplina, RefAno, intLinha, AnoLetivo, 0,
-                                      True, 0, False, False, RefAno, Preco, True)
+                                      True, 0, False, False, RefAno, RPreco, True)
                     m.DescAno = DescAno
                     m.PrecoStr = If(StrPreco = "", 0.ToString("0.00"), StrPreco)
                     m.Disponivel = True

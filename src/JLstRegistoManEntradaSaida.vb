@@ -122,9 +122,7 @@ Public Class JLstRegistoManEntradaSaida
         LvItem.SubItems.Add(CmbTipos)
         LvItem.SubItems.Add(TxtQuant)
 
-        Dim validator = Utils.PositiveInteger
-
-        TxtQuant.Validator = validator
+        TxtQuant.Validator = Utils.PositiveInteger
 
         ' The tag marks this as the unsaved row; btGravar_Click skips every item without a
         ' RegEntradaSaidaMan tag, so listed records are never saved again.

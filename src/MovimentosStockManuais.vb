@@ -92,7 +92,7 @@ Public Class MovimentosStockManuais
     Private Sub AtribuiStock()
         For Each m In LTManuais
             ' A textbook with no stock entry gets 0.
-            m.Stock = Dictionaries.[Try](Of Integer, Integer)(DcStockManuais, m.ID_ManualEscolarAnoLetivo, 0)
+            m.Stock = Dictionaries.Try(DcStockManuais, m.ID_ManualEscolarAnoLetivo, 0)
         Next
     End Sub
 
@@ -111,11 +111,9 @@ Public Class MovimentosStockManuais
 
         Me.Cursor = Cursors.WaitCursor
 
-        Dim inicioLocal As Boolean = False
         LV_Stock.Items.Clear()
         LV_Manuais.Items.Clear()
 
-        Dim dc As New Dictionary(Of String, String)
         For Each r In GrupoManuais
             AddRow(r)
         Next
@@ -128,11 +126,10 @@ Public Class MovimentosStockManuais
 
     Private Sub AddRow(ByVal r As ManuaisAgrupados.InfoGrupo)
         Dim corBack As Color = If(LV_Manuais.Items.Count Mod 2 = 0, Color.White, Color.FromArgb(240, 240, 240))
-        Dim sob = New String() {}
-        Dim it As New ListViewItem(sob)
+        Dim it As ListViewItem
         Dim Nescola, AnoEscolar As String
-        Nescola = Dictionaries.[Try](Of Integer, String)(DicEscolas, r.LinhaPrincipal.IDEscola, "")
-        AnoEscolar = Dictionaries.[Try](Of Integer, String)(DicAnosEscolares, r.LinhaPrincipal.Fk_AnoEscolar, "")
+        Nescola = Dictionaries.Try(DicEscolas, r.LinhaPrincipal.IDEscola, "")
+        AnoEscolar = Dictionaries.Try(DicAnosEscolares, r.LinhaPrincipal.Fk_AnoEscolar, "")
 
         Dim v As New GrupoManuaisControlMovimentos
         ' A click inside the group panel shows one textbook's movements. A click on the group row
@@ -240,7 +237,7 @@ Public Class MovimentosStockManuais
         rows.Add("0", "<Ano>")
 
         For Each m In LTManuais
-            Dim descano As String = Dictionaries.[Try](Of Integer, String)(DicAnosEscolares, m.Fk_AnoEscolar, "")
+            Dim descano As String = Dictionaries.Try(DicAnosEscolares, m.Fk_AnoEscolar, "")
             ' DescAno is written on every textbook, including those the subject test leaves out.
             m.DescAno = descano
             If m.Disciplina.Equals(s, StringComparison.CurrentCultureIgnoreCase) _
@@ -248,8 +245,6 @@ Public Class MovimentosStockManuais
                 rows.Add(m.Fk_AnoEscolar, m.DescAno)
             End If
         Next
-
-        rows = Nothing
 
         tb.AcceptChanges()
 
@@ -333,19 +328,17 @@ Public Class MovimentosStockManuais
 
         Me.Cursor = Cursors.WaitCursor
 
-        Dim inicioLocal As Boolean = False
         LV_Stock.Items.Clear()
         Dim TotalE, totalS, TotalSt As Double
         TotalE = 0
         totalS = 0
         TotalSt = 0
 
-        Dim lvit As New ListViewItem
+        Dim lvit As ListViewItem
 
         For Each r In dic
 
             Dim corBack As Color = If(LV_Stock.Items.Count Mod 2 = 0, Color.White, Color.FromArgb(240, 240, 240))
-            lvit = New ListViewItem
             Dim m = New ManualStockInfoControl
             m.Visible = False
             m.Init(r.Value)

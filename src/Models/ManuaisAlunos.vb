@@ -1,5 +1,3 @@
-Imports System.Collections.Generic.Dictionary(Of Integer, Integer)
-
 Namespace Models
 ''' <summary>
 ''' One pupil's copy of a textbook for a school year. Data and Devolucao use 1 Jan 1900 to mean no

@@ -40,7 +40,7 @@ Public Class MovimentosManuais
         For Each dev In ListDevsDsDesteManual_Entrada
             Dim NomeAOuDescricao As String = ListAlunos.Try(dev.FK_Aluno, "")
             Dim DetDev = New InfoManuaisStock(dev.IdManualAluno, dev.IdCandidatura,
-                                              dev.FK_Aluno, NomeAOuDescricao, dev.Data, 0, 1, 1 * -1, DataDef)
+                                              dev.FK_Aluno, NomeAOuDescricao, dev.Data, 0, 1, -1, DataDef)
 
             ' Keys are full Date values, so a time part splits one day across separate keys.
             If Not DevsDic.ContainsKey(dev.Data) Then

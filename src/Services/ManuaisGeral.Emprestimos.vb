@@ -52,7 +52,6 @@ Partial Public Class ManuaisGeral
                 Dim idalunomanual As Integer = r.Try(ManualEscolarAluno.Columns.Pk_ManualEscolarAluno, 0)
                 Dim NRegisto As Integer = r.Try(ManualEscolarAluno.Columns.NRegisto, 0)
                 Dim datamanual As Date = r.Try(ManualEscolarAluno.Columns.Data, New Date(1900, 1, 1))
-                Dim objManual As Models.Manual = Manual
                 Dim Turma As String = r.Try(ManualEscolarAluno.Columns.Turma, "")
                 Dim IdEstado As Integer = r.Try(ManualEscolarAluno.Columns.Fk_Estado, 0)
                 Dim ValorManual As Double = r.Try(ManualEscolarAluno.Columns.Valor, 0.0)
@@ -65,7 +64,7 @@ Partial Public Class ManuaisGeral
 
                 Dim ManualAluno As Models.ManuaisAlunos
                 Dim Bolsa As Boolean = r.Try(ManualEscolarAluno.Columns.Bolsa, False)
-                ManualAluno = New Models.ManuaisAlunos(idalunomanual, NRegisto, datamanual, objManual, Turma, IdEstado, ValorManual, Subsidio, Devolucao, IdCandidatura, IdManualAnoEscolar, Bolsa)
+                ManualAluno = New Models.ManuaisAlunos(idalunomanual, NRegisto, datamanual, Manual, Turma, IdEstado, ValorManual, Subsidio, Devolucao, IdCandidatura, IdManualAnoEscolar, Bolsa)
                 ' Only this method sets FK_Aluno. The year-wide query does not select Fk_Aluno, so
                 ' its items keep the default value.
                 ManualAluno.FK_Aluno = r.Try(Candidatura.Columns.Fk_Aluno, 0)
@@ -116,7 +115,6 @@ Partial Public Class ManuaisGeral
                 Dim idalunomanual As Integer = r.Try(ManualEscolarAluno.Columns.Pk_ManualEscolarAluno, 0)
                 Dim NRegisto As Integer = r.Try(ManualEscolarAluno.Columns.NRegisto, 0)
                 Dim datamanual As Date = r.Try(ManualEscolarAluno.Columns.Data, New Date(1900, 1, 1))
-                Dim objManual As Models.Manual = Manual
                 Dim Turma As String = r.Try(ManualEscolarAluno.Columns.Turma, "")
                 Dim IdEstado As Integer = r.Try(ManualEscolarAluno.Columns.Fk_Estado, 0)
                 Dim ValorManual As Double = r.Try(ManualEscolarAluno.Columns.Valor, 0.0)
@@ -128,7 +126,7 @@ Partial Public Class ManuaisGeral
 
                 Dim ManualAluno As Models.ManuaisAlunos
                 Dim Bolsa As Boolean = r.Try(ManualEscolarAluno.Columns.Bolsa, False)
-                ManualAluno = New Models.ManuaisAlunos(idalunomanual, NRegisto, datamanual, objManual, Turma, IdEstado, ValorManual, Subsidio, Devolucao, IdCandidatura, IdManualAnoEscolar, Bolsa)
+                ManualAluno = New Models.ManuaisAlunos(idalunomanual, NRegisto, datamanual, Manual, Turma, IdEstado, ValorManual, Subsidio, Devolucao, IdCandidatura, IdManualAnoEscolar, Bolsa)
                 Lista.Add(ManualAluno)
             Next
         End If

@@ -122,8 +122,7 @@ Partial Public Class ManuaisGeral
     Public Function DevAlunosComEsteManual(ByVal IdManualEscolarAnoLetivo As Integer) As Dictionary(Of Integer, String)
         Dim ListaManuaisRead As List(Of Manual) = ProcuraManuaisIguais(IdManualEscolarAnoLetivo)
         Dim LidsManualEscolarAnoLetivo As List(Of Integer) = ListaManuaisRead.Select(Function(x) x.ID_ManualEscolarAnoLetivo).Distinct().ToList
-        Dim Result As Dictionary(Of Integer, String) = GetAlunosComEstesManuais(LidsManualEscolarAnoLetivo)
-        Return Result
+        Return GetAlunosComEstesManuais(LidsManualEscolarAnoLetivo)
     End Function
 #End Region
 
@@ -135,8 +134,7 @@ Partial Public Class ManuaisGeral
     Public Function DevDadosAlunosComEsteManual(ByVal IdManualEscolarAnoLetivo As Integer) As Dictionary(Of Integer, DadosAluno)
         Dim ListaManuaisRead As List(Of Manual) = ProcuraManuaisIguais(IdManualEscolarAnoLetivo)
         Dim LidsManualEscolarAnoLetivo As List(Of Integer) = ListaManuaisRead.Select(Function(x) x.ID_ManualEscolarAnoLetivo).Distinct().ToList
-        Dim Result As Dictionary(Of Integer, DadosAluno) = GetDadosAlunosComEstesManuais(LidsManualEscolarAnoLetivo)
-        Return Result
+        Return GetDadosAlunosComEstesManuais(LidsManualEscolarAnoLetivo)
     End Function
 #End Region
 
@@ -145,7 +143,6 @@ Partial Public Class ManuaisGeral
     ''' value comes back unchanged: 99915 gives 15 and 7 gives 7.
     ''' </summary>
     Public Function DevIdAnoPeloCodigo(ByVal CodigoId As Integer) As Integer
-        Dim r As Integer = CodigoId
         Select Case True
             Case CodigoId = 99014 Or CodigoId = 99914
                 Return 14
@@ -154,7 +151,7 @@ Partial Public Class ManuaisGeral
             Case CodigoId = 99016 Or CodigoId = 99916
                 Return 16
             Case Else
-                Return r
+                Return CodigoId
         End Select
     End Function
 
@@ -239,15 +236,11 @@ Partial Public Class ManuaisGeral
 
         query &= " ORDER BY " & (DALIDENT.ManualEscolar.Columns.Titulo) & " asc, " & (DALIDENT.ManualEscolar.Columns.Disciplina) & " asc"
         ' The year is sent as a parameter and is not concatenated into the SQL.
-        Dim p1 = SQL.Parameter(Of Integer)("AnoLetivo", AnoLetivo)
-
         Dim t As DataTable = SQL.Q(BdItem.Ident, query,
-                                   p1)
+                                   SQL.Parameter(Of Integer)("AnoLetivo", AnoLetivo))
         DataTables.UnNullify(t)
 
         For Each r As DataRow In t.Rows
-
-            Dim PKmanualEscolarAnoLetivo = r.Try(DALIDENT.ManualEscolarAnoLetivo.Columns.Pk_ManualEscolarAnoLetivo, 0)
 
             ' Arguments are positional and must follow the Manual constructor order, not the
             ' SELECT order. Here Pk_ManualEscolarAnoLetivo comes before Profissional and
