@@ -4,7 +4,7 @@ Imports iTextSharp.text.pdf
 Imports ManuaisEscolares
 
 ''' <summary>
-''' Jobs 9 to 11: textbook states, the export choice and the errors popup.
+''' Textbook states, the export choice and the errors popup.
 ''' </summary>
 Public Class EcrasTests
     Inherits BaseEdicao

@@ -34,7 +34,7 @@ Public MustInherit Class BaseEdicao
 End Class
 
 ''' <summary>
-''' Jobs 7 and 8: listing and editing textbooks; the year-code pair of Manual.
+''' Listing and editing textbooks; the year-code pair of Manual.
 ''' </summary>
 Public Class EdicaoTests
     Inherits BaseEdicao

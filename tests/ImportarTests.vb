@@ -6,7 +6,7 @@ Imports ManuaisEscolares.Models
 Imports ManuaisEscolares.Services
 
 ''' <summary>
-''' Jobs 4 to 6: importing textbooks from CSV and Excel (JImportarManuais), its help screen, and the
+''' Importing textbooks from CSV and Excel (JImportarManuais), its help screen, and the
 ''' rules of the two line layouts.
 ''' </summary>
 Public Class ImportarTests

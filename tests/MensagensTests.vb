@@ -2,7 +2,7 @@ Imports Gizmox.WebGUI.Forms
 Imports ManuaisEscolares
 
 ''' <summary>
-''' Job 12: the message and Yes/No boxes through Utils and MyMsg, and the unsaved-changes warning.
+''' The message and Yes/No boxes through Utils and MyMsg, and the unsaved-changes warning.
 ''' </summary>
 Public Class MensagensTests
     Inherits Base

@@ -2,7 +2,7 @@ Imports ManuaisEscolares.Models
 Imports ManuaisEscolares.Services
 
 ''' <summary>
-''' Job 13: the public calls the host makes on ManuaisGeral, AnosEscolares and Escolas.
+''' The public calls the host makes on ManuaisGeral, AnosEscolares and Escolas.
 ''' </summary>
 Public Class ServicosTests
     Inherits Base

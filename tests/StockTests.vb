@@ -3,7 +3,7 @@ Imports InovarMais.Core.Web.Extensions.UI
 Imports ManuaisEscolares
 
 ''' <summary>
-''' Jobs 1-3: the stock screen (MovimentosStockManuais), its movements and the stock registers
+''' The stock screen (MovimentosStockManuais), its movements and the stock registers
 ''' (JLstRegistoManEntradaSaida).
 ''' </summary>
 Public Class StockTests
@@ -67,7 +67,7 @@ Public Class StockTests
     End Function
 
     <Fact>
-    Public Sub Job1_EcraAgrupaFiltraERecarrega()
+    Public Sub Ecra_AgrupaFiltraERecarrega()
         Dim ecra = AbreEcra()
         Dim mat = "Matemática|111|10º Ano|Matemática A|14", por = "Português|222|11º Ano|Português|0"
         Assert.Equal({mat, por}, Linhas(ecra.LV_Manuais))
@@ -98,7 +98,7 @@ Public Class StockTests
     End Sub
 
     <Fact>
-    Public Sub Job2_MovimentosDoGrupoDoRegistoEDetalheDoDia()
+    Public Sub Movimentos_DoGrupoDoRegistoEDetalheDoDia()
         Dim ecra = AbreEcra()
         Dim grupo = ecra.LV_Manuais.Items(0)
         ecra.LV_Manuais.SelectedItem = grupo
@@ -144,7 +144,7 @@ Public Class StockTests
     End Function
 
     <Fact>
-    Public Sub Job3_AcrescentaRemoveEAtualizaOStockDoGrupo()
+    Public Sub Registos_AcrescentaRemoveEAtualizaOStockDoGrupo()
         Dim ecra = AbreEcra()
         Dim dialogo = AbreRegistos(ecra)
         Assert.Equal({Dia(1) & "|Entrada|10|X"}, Linhas(dialogo.LV_Movimentos))
@@ -169,7 +169,7 @@ Public Class StockTests
     <InlineData("01-09-2024", "Entrada", "2", "Entrada: Não pode registar porque já existe um registo de entrada nesta data, ")>
     <InlineData("06-09-2024", "Saida", "0", "Saida: Quantidade Deve Ser Superior a Zero")>
     <InlineData("31-02-2024", "Entrada", "2", "Data inválida")>
-    Public Sub Job3_RecusaMesmoDiaETipoQuantidadeZeroEDataInvalida(data As String, tipo As String, qt As String, mensagem As String)
+    Public Sub Registos_RecusaMesmoDiaETipoQuantidadeZeroEDataInvalida(data As String, tipo As String, qt As String, mensagem As String)
         Dim dialogo = AbreRegistos(AbreEcra())
         NovaLinha(dialogo, data, tipo, qt)
         Assert.Contains(Form.OpenForms.OfType(Of MyOwnMessageBox), Function(m) m.LblMessageText.Text.StartsWith(mensagem))
